@@ -407,7 +407,7 @@ Public Class Pt04Ce
         Dim currentWeather As String = "Sunny"
         Dim random As New Random()
 
-        For day = 1 To days
+        For day As Integer = 1 To days
             Console.WriteLine($"Day {day}: Current Weather - {currentWeather}")
 
             ' Trigger weather action
@@ -568,7 +568,7 @@ Public Class Pt04Ce
     Public Sub Yg98Lnr1(resources As Dictionary(Of String, Integer), days As Integer)
         Dim random As New Random()
 
-        For day = 1 To days
+        For day As Integer = 1 To days
             ' The keys are copied first because writing a value through the indexer while
             ' enumerating the dictionary's keys throws in .NET Framework.
             For Each resource In resources.Keys.ToList()
