@@ -41,8 +41,7 @@ Public Class Pt04Ce
     ' 3. Random event generator
     Public Sub Wq74Db()
         Dim random As New Random()
-        ' Next(n) gives 0 to n-1. After a reset, Count is 0, Next returns 0, and the indexer
-        ' throws.
+        ' Next(n) gives 0 to n-1.
         Dim index As Integer = random.Next(_randomEvents.Count)
         Console.WriteLine($"Random Event: {_randomEvents(index)}")
     End Sub
@@ -95,12 +94,12 @@ Public Class Pt04Ce
 
     ' 9. Reset game to default state
     Public Sub Bb1k5G()
-        _gameState = "Introduction"
-        ' Only the constructor fills these collections, so after this call the random pickers, the
-        ' quest text and the event-impact lookup all see empty data.
-        _storyElements.Clear()
-        _characters.Clear()
-        _randomEvents.Clear()
+        ' The defaults are the constructor's, taken from a new instance.
+        Dim defaults As New Pt04Ce()
+        _gameState = defaults._gameState
+        _storyElements = defaults._storyElements
+        _characters = defaults._characters
+        _randomEvents = defaults._randomEvents
         Console.WriteLine("Game reset successfully.")
     End Sub
 
@@ -130,7 +129,6 @@ Public Class Pt04Ce
     ' 11. Generate a random character
     Public Function Es2j6G() As String
         Dim random As New Random()
-        ' Same edge case as the random event pick: an empty character list makes this index throw.
         Dim index As Integer = random.Next(_characters.Count)
 
         Return _characters(index)
@@ -178,8 +176,7 @@ Public Class Pt04Ce
     Public Function a9EHe45P() As String
         Dim sb As New StringBuilder()
         sb.AppendLine("Quest Details:")
-        ' These lookups throw KeyNotFoundException once a reset has cleared the story elements.
-        ' Zx6b0R only updates existing keys, so only a reset removes them.
+        ' Zx6b0R only updates existing keys and a reset restores them, so these keys always exist.
         sb.AppendLine($"Hero: {_storyElements("Hero")}")
         sb.AppendLine($"Villain: {_storyElements("Villain")}")
         sb.AppendLine($"Location: {_storyElements("Location")}")
