@@ -569,10 +569,9 @@ Public Class Pt04Ce
             ' The keys are copied first because writing a value through the indexer while
             ' enumerating the dictionary's keys throws in .NET Framework.
             For Each resource In resources.Keys.ToList()
-                resources(resource) += random.Next(1, 5)
-                ' This prints the running total after the gain, not the gain itself (1 to 4 per
-                ' resource per day).
-                Console.WriteLine($"Day {day}: Gathered {resource} (+{resources(resource)})")
+                Dim gain As Integer = random.Next(1, 5)
+                resources(resource) += gain
+                Console.WriteLine($"Day {day}: Gathered {resource} (+{gain})")
             Next
         Next
     End Sub
