@@ -585,7 +585,7 @@ Public Class Pt04Ce
         ' about 1.02. Zero gravity yields Infinity or NaN rather than an exception.
         Dim timeOfFlight As Double = 2 * velocity * Math.Sin(angleRadians) / gravity
 
-        Return timeOfFlight
+        Return New With {.Range = range, .Height = height, .TimeOfFlight = timeOfFlight}
     End Function
 
     ' 41. Weather simulation
