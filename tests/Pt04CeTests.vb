@@ -5,6 +5,8 @@ Imports System.Text
 
 Public Class Pt04CeTests
     Private ReadOnly game As New Pt04Ce()
+    Private Shared ReadOnly DefaultEvents As String() = {"Random Event: A sudden storm appears",
+        "Random Event: A mysterious stranger offers help", "Random Event: The ground shakes violently"}
 
     ' Runs a call and returns the lines it wrote to the console.
     Private Shared Function Output(action As Action) As String()
@@ -79,8 +81,7 @@ Public Class Pt04CeTests
         Assert.Equal(New Pt04Ce().a9EHe45P(), game.a9EHe45P())
         Assert.Equal(4, game.Gw1x2H8C())
         Assert.Equal({"Current Game State: Introduction"}, Output(AddressOf game.p5LEd3))
-        Assert.Contains(Output(AddressOf game.Wq74Db)(0), {"Random Event: A sudden storm appears",
-                        "Random Event: A mysterious stranger offers help", "Random Event: The ground shakes violently"})
+        Assert.Contains(Output(AddressOf game.Wq74Db)(0), DefaultEvents)
         Assert.Equal("The earthquake reveals a hidden cave.", game.Lr6o7S8Y(2))
     End Sub
 
@@ -99,8 +100,7 @@ Public Class Pt04CeTests
 
     <Fact>
     Public Sub EventsArePickedAndTheirImpactLookedUp()
-        Assert.Contains(Output(AddressOf game.Wq74Db)(0), {"Random Event: A sudden storm appears",
-                        "Random Event: A mysterious stranger offers help", "Random Event: The ground shakes violently"})
+        Assert.Contains(Output(AddressOf game.Wq74Db)(0), DefaultEvents)
         Assert.Equal("The storm delays the hero's journey.", game.Lr6o7S8Y(0))
         Assert.Equal("The stranger provides a valuable clue.", game.Lr6o7S8Y(1))
         Assert.Equal("Invalid event index.", game.Lr6o7S8Y(-1))
