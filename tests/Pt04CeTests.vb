@@ -83,6 +83,7 @@ Public Class Pt04CeTests
         Assert.Equal({"Current Game State: Introduction"}, Output(AddressOf game.p5LEd3))
         Assert.Contains(Output(AddressOf game.Wq74Db)(0), DefaultEvents)
         Assert.Equal("The earthquake reveals a hidden cave.", game.Lr6o7S8Y(2))
+        Assert.Contains(game.Es2j6G(), {"Hero", "Villain", "Mentor", "Ally"})
     End Sub
 
     <Fact>
