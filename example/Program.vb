@@ -1,6 +1,6 @@
 Module Program
     Sub Main()
-        Dim game As New Pt04Ce()
+        Dim game As New StoryGame()
         game.Da5e2F()
         game.Kx8z1E()
         game.Rm38Tx("Sage")

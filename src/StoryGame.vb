@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-Public Class Pt04Ce
+Public Class StoryGame
     ' 1. Story initialization
     Private _storyElements As Dictionary(Of String, String)
     Private _characters As List(Of String)
@@ -95,7 +95,7 @@ Public Class Pt04Ce
     ' 9. Reset game to default state
     Public Sub Bb1k5G()
         ' The defaults are the constructor's, taken from a new instance.
-        Dim defaults As New Pt04Ce()
+        Dim defaults As New StoryGame()
         _gameState = defaults._gameState
         _storyElements = defaults._storyElements
         _characters = defaults._characters

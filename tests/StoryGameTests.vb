@@ -3,8 +3,8 @@ Imports System.Text
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-Public Class Pt04CeTests
-    Private ReadOnly game As New Pt04Ce()
+Public Class StoryGameTests
+    Private ReadOnly game As New StoryGame()
     Private Shared ReadOnly DefaultEvents As String() = {"Random Event: A sudden storm appears",
         "Random Event: A mysterious stranger offers help", "Random Event: The ground shakes violently"}
 
@@ -78,7 +78,7 @@ Public Class Pt04CeTests
         game.Rm38Tx("Sage")
         game.t7WBa1()
         Assert.Equal({"Game reset successfully."}, Output(AddressOf game.Bb1k5G))
-        Assert.Equal(New Pt04Ce().a9EHe45P(), game.a9EHe45P())
+        Assert.Equal(New StoryGame().a9EHe45P(), game.a9EHe45P())
         Assert.Equal(4, game.Gw1x2H8C())
         Assert.Equal({"Current Game State: Introduction"}, Output(AddressOf game.p5LEd3))
         Assert.Contains(Output(AddressOf game.Wq74Db)(0), DefaultEvents)
