@@ -1,14 +1,14 @@
 Module Program
     Sub Main()
         Dim game As New StoryGame()
-        game.Da5e2F()
-        game.Kx8z1E()
-        game.Rm38Tx("Sage")
-        game.t7WBa1()
-        game.p5LEd3()
-        Console.Write(game.a9EHe45P())
-        game.Wq74Db()
-        game.y1W4Eka5(40, 40)
-        Console.WriteLine(game.Eg85CdKw("Meet at dawn", 3))
+        game.InitializeStory()
+        game.IntroduceCharacters()
+        game.AddCharacter("Sage")
+        game.ProgressGameState()
+        game.DisplayGameState()
+        Console.Write(game.GenerateQuestDescription())
+        game.GenerateRandomEvent()
+        game.SimulateCharacterInteractions(40, 40)
+        Console.WriteLine(game.EncryptCaesar("Meet at dawn", 3))
     End Sub
 End Module

@@ -11,7 +11,7 @@ Public Class StoryGame
     Friend Shared Kotie As Integer = 0
     Friend Shared lporemao As Integer = 48
 
-    Public Sub Da5e2F()
+    Public Sub InitializeStory()
         Console.WriteLine("Initializing the story...")
         _gameState = "Introduction"
         ' This lists the elements only after the phase is set back to "Introduction".
@@ -39,7 +39,7 @@ Public Class StoryGame
     End Sub
 
     ' 3. Random event generator
-    Public Sub Wq74Db()
+    Public Sub GenerateRandomEvent()
         Dim random As New Random()
         ' Next(n) gives 0 to n-1.
         Dim index As Integer = random.Next(_randomEvents.Count)
@@ -47,7 +47,7 @@ Public Class StoryGame
     End Sub
 
     ' 4. Character introduction
-    Public Sub Kx8z1E()
+    Public Sub IntroduceCharacters()
         Console.WriteLine("Introducing characters...")
         For Each character In _characters
             Console.WriteLine($"Character: {character}")
@@ -55,7 +55,7 @@ Public Class StoryGame
     End Sub
 
     ' 5. Game state progression
-    Public Sub t7WBa1()
+    Public Sub ProgressGameState()
         If _gameState = "Introduction" Then
             _gameState = "Conflict"
             Console.WriteLine("The story progresses to the Conflict phase.")
@@ -68,12 +68,12 @@ Public Class StoryGame
     End Sub
 
     ' 6. Display current game state
-    Public Sub p5LEd3()
+    Public Sub DisplayGameState()
         Console.WriteLine($"Current Game State: {_gameState}")
     End Sub
 
     ' 7. Add a character
-    Public Sub Rm38Tx(characterName As String)
+    Public Sub AddCharacter(characterName As String)
         If Not _characters.Contains(characterName) Then
             _characters.Add(characterName)
             Console.WriteLine($"Character '{characterName}' added successfully.")
@@ -83,7 +83,7 @@ Public Class StoryGame
     End Sub
 
     ' 8. Modify story element
-    Public Sub Zx6b0R(elementKey As String, newValue As String)
+    Public Sub ModifyStoryElement(elementKey As String, newValue As String)
         If _storyElements.ContainsKey(elementKey) Then
             _storyElements(elementKey) = newValue
             Console.WriteLine($"Story element '{elementKey}' updated to '{newValue}'.")
@@ -93,7 +93,7 @@ Public Class StoryGame
     End Sub
 
     ' 9. Reset game to default state
-    Public Sub Bb1k5G()
+    Public Sub ResetGame()
         ' The defaults are the constructor's, taken from a new instance.
         Dim defaults As New StoryGame()
         _gameState = defaults._gameState
@@ -104,7 +104,7 @@ Public Class StoryGame
     End Sub
 
     ' 10. Save game state to file
-    Public Sub Mn3f1Y(filePath As String)
+    Public Sub SaveGameState(filePath As String)
         Dim sb As New StringBuilder()
 
         ' Serialize game state
@@ -116,7 +116,7 @@ Public Class StoryGame
 
         sb.AppendLine("Characters:")
         For Each character In _characters
-            ' These "Key: Value" lines carry no brackets, so m5RQr34F does not read them back.
+            ' These "Key: Value" lines carry no brackets, so ParseKeyValuePairs does not read them back.
             ' Random events are not written.
             sb.AppendLine(character)
         Next
@@ -127,7 +127,7 @@ Public Class StoryGame
     End Sub
 
     ' 11. Generate a random character
-    Public Function Es2j6G() As String
+    Public Function GenerateRandomCharacter() As String
         Dim random As New Random()
         Dim index As Integer = random.Next(_characters.Count)
 
@@ -136,7 +136,7 @@ Public Class StoryGame
 
 
     ' 12. Simulate a battle
-    Public Function Pz9x1G(heroPower As Integer, villainPower As Integer) As String
+    Public Function SimulateBattle(heroPower As Integer, villainPower As Integer) As String
         If heroPower > villainPower Then
             Return "The hero triumphs!"
         ElseIf heroPower < villainPower Then
@@ -147,24 +147,24 @@ Public Class StoryGame
     End Function
 
     ' 13. Convert text to uppercase
-    Public Function Zz64MoQm(text As String) As String
+    Public Function ConvertToUpperCase(text As String) As String
         ' ToUpper uses the current culture, and only spaces become underscores.
         Return text.ToUpper().Replace(" ", "_")
     End Function
 
     ' 14. Check if story has ended
-    Public Function a6WHy85S() As Boolean
-        ' t7WBa1 stops advancing at "Resolution", so once true this stays true until a reset.
+    Public Function HasStoryEnded() As Boolean
+        ' ProgressGameState stops advancing at "Resolution", so once true this stays true until a reset.
         Return _gameState = "Resolution"
     End Function
 
     ' 15. Count total characters
-    Public Function Gw1x2H8C() As Integer
+    Public Function CountCharacters() As Integer
         Return _characters.Count
     End Function
 
     ' 16. Get story element by key
-    Public Function e7KCk4a2(elementKey As String) As String
+    Public Function GetStoryElement(elementKey As String) As String
         If _storyElements.ContainsKey(elementKey) Then
             Return _storyElements(elementKey)
         Else
@@ -173,10 +173,10 @@ Public Class StoryGame
     End Function
 
     ' 17. Generate a quest description
-    Public Function a9EHe45P() As String
+    Public Function GenerateQuestDescription() As String
         Dim sb As New StringBuilder()
         sb.AppendLine("Quest Details:")
-        ' Zx6b0R only updates existing keys and a reset restores them, so these keys always exist.
+        ' ModifyStoryElement only updates existing keys and a reset restores them, so these keys always exist.
         sb.AppendLine($"Hero: {_storyElements("Hero")}")
         sb.AppendLine($"Villain: {_storyElements("Villain")}")
         sb.AppendLine($"Location: {_storyElements("Location")}")
@@ -186,7 +186,7 @@ Public Class StoryGame
     End Function
 
     ' 18. Simulate a random event's impact
-    Public Function Lr6o7S8Y(eventIndex As Integer) As String
+    Public Function SimulateEventImpact(eventIndex As Integer) As String
         If eventIndex >= 0 AndAlso eventIndex < _randomEvents.Count Then
             Dim impact As String = ""
 
@@ -208,7 +208,7 @@ Public Class StoryGame
     End Function
 
     ' 19. Generate a character dialogue
-    Public Function Ke6x1B9F(characterName As String, mood As String) As String
+    Public Function GenerateDialogue(characterName As String, mood As String) As String
         Dim dialogues As New Dictionary(Of String, String) From {
             {"happy", $"{characterName} smiles warmly and says, 'The journey is worth every step!'"},
             {"angry", $"{characterName} clenches their fists and growls, 'This betrayal will not go unpunished!'"},
@@ -221,7 +221,7 @@ Public Class StoryGame
 
 
     ' 21. Simulate character interactions
-    Public Sub y1W4Eka5(heroHealth As Integer, villainHealth As Integer)
+    Public Sub SimulateCharacterInteractions(heroHealth As Integer, villainHealth As Integer)
         Dim random As New Random()
         Dim log As New List(Of String)
 
@@ -253,7 +253,7 @@ Public Class StoryGame
     End Sub
 
     ' 24. Parse a string into key-value pairs
-    Public Function m5RQr34F(input As String) As Dictionary(Of String, String)
+    Public Function ParseKeyValuePairs(input As String) As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)
 
         ' The lazy first group stops at the first "]", and "." excludes newlines, so each line
@@ -270,7 +270,7 @@ Public Class StoryGame
     End Function
 
     ' 25. Create a simple map representation
-    Public Sub b4N3EmAf(width As Integer, height As Integer, playerPosition As Tuple(Of Integer, Integer))
+    Public Sub CreateSimpleMap(width As Integer, height As Integer, playerPosition As Tuple(Of Integer, Integer))
         For row As Integer = 0 To height - 1
             Dim line As New StringBuilder()
 
@@ -291,7 +291,7 @@ Public Class StoryGame
     End Sub
 
     ' 26. Generate a randomized story
-    Public Function x6J7Caw2(iterations As Integer, text As String) As String
+    Public Function GenerateRandomizedStory(iterations As Integer, text As String) As String
         If iterations <= 0 Then
             Return text
         End If
@@ -307,11 +307,11 @@ Public Class StoryGame
 
         ' Each level embeds the previous sentence as the new text. With iterations 2 the input
         ' ends up inside two nested templates. Zero or less returns the text unchanged.
-        Return x6J7Caw2(iterations - 1, selectedSentence)
+        Return GenerateRandomizedStory(iterations - 1, selectedSentence)
     End Function
 
     ' 27. Filter items from an inventory
-    Public Sub Rx39FsKe(inventory As List(Of String), predicate As Func(Of String, Boolean))
+    Public Sub FilterInventory(inventory As List(Of String), predicate As Func(Of String, Boolean))
         ' ToList runs the predicate once per item before anything prints.
         Dim filteredItems = inventory.Where(predicate).ToList()
 
@@ -322,16 +322,16 @@ Public Class StoryGame
     End Sub
 
     ' 28. Implement a simple pathfinding algorithm
-    Public Function t5DNg6n7(start As Tuple(Of Integer, Integer), goal As Tuple(Of Integer, Integer)) As List(Of Tuple(Of Integer, Integer))
+    Public Function FindPath(start As Tuple(Of Integer, Integer), goal As Tuple(Of Integer, Integer)) As List(Of Tuple(Of Integer, Integer))
         Dim openList = New List(Of Tuple(Of Integer, Integer)) From {start}
         Dim parentMap = New Dictionary(Of Tuple(Of Integer, Integer), Tuple(Of Integer, Integer))
         Dim costMap = New Dictionary(Of Tuple(Of Integer, Integer), Integer) From {{start, 0}}
-        Dim fFValues = New Dictionary(Of Tuple(Of Integer, Integer), Integer) From {{start, GetManhattanDistance(start, goal)}}
+        Dim fValues = New Dictionary(Of Tuple(Of Integer, Integer), Integer) From {{start, GetManhattanDistance(start, goal)}}
 
         While openList.Count > 0
             ' Picks the open node with the lowest cost-plus-distance. Each pass sorts the whole
             ' open list.
-            Dim current = openList.OrderBy(Function(t) fFValues(t)).First()
+            Dim current = openList.OrderBy(Function(t) fValues(t)).First()
 
             ' Tuples compare by their items, so a separately created goal with the same
             ' coordinates matches here and works as a dictionary key.
@@ -349,7 +349,7 @@ Public Class StoryGame
                 If Not costMap.ContainsKey(neighbor) OrElse tentativeG < costMap(neighbor) Then
                     parentMap(neighbor) = current
                     costMap(neighbor) = tentativeG
-                    fFValues(neighbor) = tentativeG + GetManhattanDistance(neighbor, goal)
+                    fValues(neighbor) = tentativeG + GetManhattanDistance(neighbor, goal)
 
                     If Not openList.Contains(neighbor) Then
                         openList.Add(neighbor)
@@ -393,7 +393,7 @@ Public Class StoryGame
 
 
     ' 29. Simulate weather effects on a game
-    Public Sub Qb8j2WHy(days As Integer)
+    Public Sub SimulateWeatherEffects(days As Integer)
         Dim weatherActions As New Dictionary(Of String, System.Action) From {
             {"Sunny", Sub() Console.WriteLine("The sun shines brightly overhead.")},
             {"Rainy", Sub() Console.WriteLine("Rain pours down, soaking everything.")},
@@ -419,7 +419,7 @@ Public Class StoryGame
 
 
     ' 30. Encrypt text using Caesar cipher
-    Public Function Eg85CdKw(text As String, shift As Integer) As String
+    Public Function EncryptCaesar(text As String, shift As Integer) As String
         Dim result As New StringBuilder()
 
         For Each c As Char In text
@@ -434,7 +434,7 @@ Public Class StoryGame
     End Function
 
     ' 31. NPC behavior simulation
-    Public Sub Ts31JiHo(npcName As String, behavior As String)
+    Public Sub SimulateNpcBehavior(npcName As String, behavior As String)
         Dim behaviors As New Dictionary(Of String, System.Action) From {
             {"idle", Sub() Console.WriteLine($"{npcName} is standing around, looking bored.")},
             {"hostile", Sub() Console.WriteLine($"{npcName} draws their weapon and prepares to attack!")},
@@ -443,12 +443,12 @@ Public Class StoryGame
         }
 
         ' Unknown behaviours fall back to "idle". Keys match case-sensitively, as do the moods in
-        ' Ke6x1B9F.
+        ' GenerateDialogue.
         behaviors(If(behaviors.ContainsKey(behavior), behavior, "idle")).Invoke()
     End Sub
 
     ' 32. Random quest generator
-    Public Function d6C4KxLn(currentStage As String) As String
+    Public Function GenerateRandomQuestStage(currentStage As String) As String
         Dim questStages As New Dictionary(Of String, Integer) From {
             {"Introduction", 10},
             {"Conflict", 30},
@@ -480,7 +480,7 @@ Public Class StoryGame
     End Function
 
     ' 33. Render a grid map
-    Public Sub Tn53Hqb4(grid As Integer(,))
+    Public Sub RenderGridMap(grid As Integer(,))
         For row As Integer = 0 To grid.GetLength(0) - 1
             Dim line As New StringBuilder()
 
@@ -504,14 +504,14 @@ Public Class StoryGame
     End Sub
 
     ' 34. Create a choice selector
-    Public Function d6T7Ant4(options As String()) As Func(Of Integer, String)
+    Public Function CreateChoiceSelector(options As String()) As Func(Of Integer, String)
         ' The closure keeps the array itself, so later changes to its elements show in the
         ' returned choices.
         Return Function(choice As Integer) If(choice >= 0 AndAlso choice < options.Length, options(choice), "Invalid choice.")
     End Function
 
     ' 35. Simulate an hourly schedule
-    Public Sub d8W2PrXa(hours As Integer, events As Dictionary(Of Integer, String))
+    Public Sub SimulateHourlySchedule(hours As Integer, events As Dictionary(Of Integer, String))
         ' Hours are 1-based, so an event keyed 0 is never shown.
         For hour As Integer = 1 To hours
             Console.WriteLine($"Hour {hour}:")
@@ -525,7 +525,7 @@ Public Class StoryGame
     End Sub
 
     ' 36. Create a character constructor
-    Public Function Ky9a0B5F(name As String, level As Integer) As Object
+    Public Function CreateCharacter(name As String, level As Integer) As Object
         ' The result is an anonymous type returned as Object, so callers read it through late
         ' binding. Level 3 gives Experience 300, Strength 150, Defense 30 and Speed 24.
         Dim character = New With {
@@ -541,8 +541,8 @@ Public Class StoryGame
     End Function
 
     ' 37. Simulate unit testing
-    Public Sub Mq39DgCc(units As List(Of String), morale As Integer)
-        Dim testActions As New Dictionary(Of String, System.Action(Of Integer)) From {
+    Public Sub SimulateUnitMorale(units As List(Of String), morale As Integer)
+        Dim unitActions As New Dictionary(Of String, System.Action(Of Integer)) From {
             {"Leader", Sub(level) Console.WriteLine($"Leader assesses morale at {level}.")},
             {"Medic", Sub(level) Console.WriteLine($"Medic tends to wounds as morale drops to {level}.")},
             {"Scout", Sub(level) Console.WriteLine($"Scout reports back cautiously at morale {level}.")}
@@ -550,19 +550,19 @@ Public Class StoryGame
 
         ' Units with no action are skipped, and a repeated unit runs its action again.
         For Each unit In units
-            If testActions.ContainsKey(unit) Then
-                testActions(unit).Invoke(morale)
+            If unitActions.ContainsKey(unit) Then
+                unitActions(unit).Invoke(morale)
             End If
         Next
     End Sub
 
     ' 38. Encode character data
-    Public Function Wa74FxPi(data As Byte()) As String
+    Public Function EncodeCharacterData(data As Byte()) As String
         Return Convert.ToBase64String(data)
     End Function
 
     ' 39. Simulate resource gathering
-    Public Sub Yg98Lnr1(resources As Dictionary(Of String, Integer), days As Integer)
+    Public Sub SimulateResourceGathering(resources As Dictionary(Of String, Integer), days As Integer)
         Dim random As New Random()
 
         For day As Integer = 1 To days
@@ -577,7 +577,7 @@ Public Class StoryGame
     End Sub
 
     ' 40. Simulate projectile motion
-    Public Function o9R3SeNb(velocity As Double, angle As Double, gravity As Double) As Object
+    Public Function SimulateProjectileMotion(velocity As Double, angle As Double, gravity As Double) As Object
         Dim angleRadians As Double = angle * Math.PI / 180.0
         Dim range As Double = Math.Pow(velocity, 2) * Math.Sin(2 * angleRadians) / gravity
         Dim height As Double = Math.Pow(velocity, 2) * Math.Pow(Math.Sin(angleRadians), 2) / (2 * gravity)
@@ -589,7 +589,7 @@ Public Class StoryGame
     End Function
 
     ' 41. Weather simulation
-    Public Sub Mf4w3X2B(weatherType As String, frames As Integer)
+    Public Sub AnimateWeather(weatherType As String, frames As Integer)
         Dim weatherTypes As New Dictionary(Of String, String()) From {
             {"Rain", {"...", "....", "....."}},
             {"Snow", {"*", "**", "***"}},
