@@ -3,7 +3,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 
 Public Class StoryGame
-    ' 1. Story initialization
+    ' Story initialization
     Private _storyElements As Dictionary(Of String, String)
     Private _characters As List(Of String)
     Private _gameState As String
@@ -21,7 +21,7 @@ Public Class StoryGame
         Console.WriteLine("Story initialized successfully.")
     End Sub
 
-    ' 2. Constructor with all initializations
+    ' Constructor with all initializations
     Public Sub New()
         _storyElements = New Dictionary(Of String, String) From {
             {"Hero", "A brave adventurer"},
@@ -38,7 +38,7 @@ Public Class StoryGame
         }
     End Sub
 
-    ' 3. Random event generator
+    ' Random event generator
     Public Sub GenerateRandomEvent()
         Dim random As New Random()
         ' Next(n) gives 0 to n-1.
@@ -46,7 +46,7 @@ Public Class StoryGame
         Console.WriteLine($"Random Event: {_randomEvents(index)}")
     End Sub
 
-    ' 4. Character introduction
+    ' Character introduction
     Public Sub IntroduceCharacters()
         Console.WriteLine("Introducing characters...")
         For Each character In _characters
@@ -54,7 +54,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 5. Game state progression
+    ' Game state progression
     Public Sub ProgressGameState()
         If _gameState = "Introduction" Then
             _gameState = "Conflict"
@@ -67,12 +67,12 @@ Public Class StoryGame
         End If
     End Sub
 
-    ' 6. Display current game state
+    ' Display current game state
     Public Sub DisplayGameState()
         Console.WriteLine($"Current Game State: {_gameState}")
     End Sub
 
-    ' 7. Add a character
+    ' Add a character
     Public Sub AddCharacter(characterName As String)
         If Not _characters.Contains(characterName) Then
             _characters.Add(characterName)
@@ -82,7 +82,7 @@ Public Class StoryGame
         End If
     End Sub
 
-    ' 8. Modify story element
+    ' Modify story element
     Public Sub ModifyStoryElement(elementKey As String, newValue As String)
         If _storyElements.ContainsKey(elementKey) Then
             _storyElements(elementKey) = newValue
@@ -92,7 +92,7 @@ Public Class StoryGame
         End If
     End Sub
 
-    ' 9. Reset game to default state
+    ' Reset game to default state
     Public Sub ResetGame()
         ' The defaults are the constructor's, taken from a new instance.
         Dim defaults As New StoryGame()
@@ -103,7 +103,7 @@ Public Class StoryGame
         Console.WriteLine("Game reset successfully.")
     End Sub
 
-    ' 10. Save game state to file
+    ' Save game state to file
     Public Sub SaveGameState(filePath As String)
         Dim sb As New StringBuilder()
 
@@ -126,7 +126,7 @@ Public Class StoryGame
         Console.WriteLine($"Game state saved to {filePath}.")
     End Sub
 
-    ' 11. Generate a random character
+    ' Generate a random character
     Public Function GenerateRandomCharacter() As String
         Dim random As New Random()
         Dim index As Integer = random.Next(_characters.Count)
@@ -135,7 +135,7 @@ Public Class StoryGame
     End Function
 
 
-    ' 12. Simulate a battle
+    ' Simulate a battle
     Public Function SimulateBattle(heroPower As Integer, villainPower As Integer) As String
         If heroPower > villainPower Then
             Return "The hero triumphs!"
@@ -146,24 +146,24 @@ Public Class StoryGame
         End If
     End Function
 
-    ' 13. Convert text to uppercase
+    ' Convert text to uppercase
     Public Function ConvertToUpperCase(text As String) As String
         ' ToUpper uses the current culture, and only spaces become underscores.
         Return text.ToUpper().Replace(" ", "_")
     End Function
 
-    ' 14. Check if story has ended
+    ' Check if story has ended
     Public Function HasStoryEnded() As Boolean
         ' ProgressGameState stops advancing at "Resolution", so once true this stays true until a reset.
         Return _gameState = "Resolution"
     End Function
 
-    ' 15. Count total characters
+    ' Count total characters
     Public Function CountCharacters() As Integer
         Return _characters.Count
     End Function
 
-    ' 16. Get story element by key
+    ' Get story element by key
     Public Function GetStoryElement(elementKey As String) As String
         If _storyElements.ContainsKey(elementKey) Then
             Return _storyElements(elementKey)
@@ -172,7 +172,7 @@ Public Class StoryGame
         End If
     End Function
 
-    ' 17. Generate a quest description
+    ' Generate a quest description
     Public Function GenerateQuestDescription() As String
         Dim sb As New StringBuilder()
         sb.AppendLine("Quest Details:")
@@ -185,7 +185,7 @@ Public Class StoryGame
         Return sb.ToString()
     End Function
 
-    ' 18. Simulate a random event's impact
+    ' Simulate a random event's impact
     Public Function SimulateEventImpact(eventIndex As Integer) As String
         If eventIndex >= 0 AndAlso eventIndex < _randomEvents.Count Then
             Dim impact As String = ""
@@ -207,7 +207,7 @@ Public Class StoryGame
         End If
     End Function
 
-    ' 19. Generate a character dialogue
+    ' Generate a character dialogue
     Public Function GenerateDialogue(characterName As String, mood As String) As String
         Dim dialogues As New Dictionary(Of String, String) From {
             {"happy", $"{characterName} smiles warmly and says, 'The journey is worth every step!'"},
@@ -220,7 +220,7 @@ Public Class StoryGame
     End Function
 
 
-    ' 21. Simulate character interactions
+    ' Simulate character interactions
     Public Sub SimulateCharacterInteractions(heroHealth As Integer, villainHealth As Integer)
         Dim random As New Random()
         Dim log As New List(Of String)
@@ -252,7 +252,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 24. Parse a string into key-value pairs
+    ' Parse a string into key-value pairs
     Public Function ParseKeyValuePairs(input As String) As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)
 
@@ -269,7 +269,7 @@ Public Class StoryGame
         Return result
     End Function
 
-    ' 25. Create a simple map representation
+    ' Create a simple map representation
     Public Sub CreateSimpleMap(width As Integer, height As Integer, playerPosition As Tuple(Of Integer, Integer))
         For row As Integer = 0 To height - 1
             Dim line As New StringBuilder()
@@ -290,7 +290,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 26. Generate a randomized story
+    ' Generate a randomized story
     Public Function GenerateRandomizedStory(iterations As Integer, text As String) As String
         If iterations <= 0 Then
             Return text
@@ -310,7 +310,7 @@ Public Class StoryGame
         Return GenerateRandomizedStory(iterations - 1, selectedSentence)
     End Function
 
-    ' 27. Filter items from an inventory
+    ' Filter items from an inventory
     Public Sub FilterInventory(inventory As List(Of String), predicate As Func(Of String, Boolean))
         ' ToList runs the predicate once per item before anything prints.
         Dim filteredItems = inventory.Where(predicate).ToList()
@@ -321,7 +321,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 28. Implement a simple pathfinding algorithm
+    ' Implement a simple pathfinding algorithm
     Public Function FindPath(start As Tuple(Of Integer, Integer), goal As Tuple(Of Integer, Integer)) As List(Of Tuple(Of Integer, Integer))
         Dim openList = New List(Of Tuple(Of Integer, Integer)) From {start}
         Dim parentMap = New Dictionary(Of Tuple(Of Integer, Integer), Tuple(Of Integer, Integer))
@@ -392,7 +392,7 @@ Public Class StoryGame
     End Function
 
 
-    ' 29. Simulate weather effects on a game
+    ' Simulate weather effects on a game
     Public Sub SimulateWeatherEffects(days As Integer)
         Dim weatherActions As New Dictionary(Of String, System.Action) From {
             {"Sunny", Sub() Console.WriteLine("The sun shines brightly overhead.")},
@@ -418,7 +418,7 @@ Public Class StoryGame
     End Sub
 
 
-    ' 30. Encrypt text using Caesar cipher
+    ' Encrypt text using Caesar cipher
     Public Function EncryptCaesar(text As String, shift As Integer) As String
         Dim result As New StringBuilder()
 
@@ -433,7 +433,7 @@ Public Class StoryGame
         Return result.ToString()
     End Function
 
-    ' 31. NPC behavior simulation
+    ' NPC behavior simulation
     Public Sub SimulateNpcBehavior(npcName As String, behavior As String)
         Dim behaviors As New Dictionary(Of String, System.Action) From {
             {"idle", Sub() Console.WriteLine($"{npcName} is standing around, looking bored.")},
@@ -447,7 +447,7 @@ Public Class StoryGame
         behaviors(If(behaviors.ContainsKey(behavior), behavior, "idle")).Invoke()
     End Sub
 
-    ' 32. Random quest generator
+    ' Random quest generator
     Public Function GenerateRandomQuestStage(currentStage As String) As String
         Dim questStages As New Dictionary(Of String, Integer) From {
             {"Introduction", 10},
@@ -479,7 +479,7 @@ Public Class StoryGame
         Return currentStage
     End Function
 
-    ' 33. Render a grid map
+    ' Render a grid map
     Public Sub RenderGridMap(grid As Integer(,))
         For row As Integer = 0 To grid.GetLength(0) - 1
             Dim line As New StringBuilder()
@@ -503,14 +503,14 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 34. Create a choice selector
+    ' Create a choice selector
     Public Function CreateChoiceSelector(options As String()) As Func(Of Integer, String)
         ' The closure keeps the array itself, so later changes to its elements show in the
         ' returned choices.
         Return Function(choice As Integer) If(choice >= 0 AndAlso choice < options.Length, options(choice), "Invalid choice.")
     End Function
 
-    ' 35. Simulate an hourly schedule
+    ' Simulate an hourly schedule
     Public Sub SimulateHourlySchedule(hours As Integer, events As Dictionary(Of Integer, String))
         ' Hours are 1-based, so an event keyed 0 is never shown.
         For hour As Integer = 1 To hours
@@ -524,7 +524,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 36. Create a character constructor
+    ' Create a character constructor
     Public Function CreateCharacter(name As String, level As Integer) As Object
         ' The result is an anonymous type returned as Object, so callers read it through late
         ' binding. Level 3 gives Experience 300, Strength 150, Defense 30 and Speed 24.
@@ -540,7 +540,7 @@ Public Class StoryGame
         Return character
     End Function
 
-    ' 37. Simulate unit testing
+    ' Simulate units reacting to morale
     Public Sub SimulateUnitMorale(units As List(Of String), morale As Integer)
         Dim unitActions As New Dictionary(Of String, System.Action(Of Integer)) From {
             {"Leader", Sub(level) Console.WriteLine($"Leader assesses morale at {level}.")},
@@ -556,12 +556,12 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 38. Encode character data
+    ' Encode character data
     Public Function EncodeCharacterData(data As Byte()) As String
         Return Convert.ToBase64String(data)
     End Function
 
-    ' 39. Simulate resource gathering
+    ' Simulate resource gathering
     Public Sub SimulateResourceGathering(resources As Dictionary(Of String, Integer), days As Integer)
         Dim random As New Random()
 
@@ -576,7 +576,7 @@ Public Class StoryGame
         Next
     End Sub
 
-    ' 40. Simulate projectile motion
+    ' Simulate projectile motion
     Public Function SimulateProjectileMotion(velocity As Double, angle As Double, gravity As Double) As Object
         Dim angleRadians As Double = angle * Math.PI / 180.0
         Dim range As Double = Math.Pow(velocity, 2) * Math.Sin(2 * angleRadians) / gravity
@@ -588,7 +588,7 @@ Public Class StoryGame
         Return New With {.Range = range, .Height = height, .TimeOfFlight = timeOfFlight}
     End Function
 
-    ' 41. Weather simulation
+    ' Weather simulation
     Public Sub AnimateWeather(weatherType As String, frames As Integer)
         Dim weatherTypes As New Dictionary(Of String, String()) From {
             {"Rain", {"...", "....", "....."}},
